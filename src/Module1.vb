@@ -9,6 +9,11 @@ Module Module1
     ''' opened after all files are handled.
     ''' </summary>
     Sub Main()
+        ' "form" opens the import screen; a run with no argument is the batch load.
+        If Array.IndexOf(Environment.GetCommandLineArgs(), "form") > 0 Then
+            Application.Run(New Form1)
+            Exit Sub
+        End If
         Try
             BeforeFtpDownload()
             FtpDownload()
