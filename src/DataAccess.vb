@@ -184,8 +184,9 @@ Public Class DataAccess
     Public Shared Function UpdateDataset(ByVal ds As DataSet) As Boolean
         Dim com As OracleClient.OracleConnection = New OracleClient.OracleConnection(mainConn)
         ' The connection is opened outside the Try, so a connection failure propagates without
-        ' being logged.
+        ' being logged. All tables are saved in one transaction: a failure saves none of them.
         com.Open()
+        Dim tr As OracleClient.OracleTransaction = com.BeginTransaction()
 
         Try
             For Each dtbl As DataTable In ds.Tables
@@ -230,7 +231,7 @@ Public Class DataAccess
                     Dim da As OracleClient.OracleDataAdapter = New OracleClient.OracleDataAdapter()
                     Dim cb As OracleClient.OracleCommandBuilder = New OracleClient.OracleCommandBuilder()
 
-                    da.SelectCommand = New OracleClient.OracleCommand("SELECT * FROM " & dtbl.TableName, com)
+                    da.SelectCommand = New OracleClient.OracleCommand("SELECT * FROM " & dtbl.TableName, com, tr)
 
                     ' The WHERE clause matches on the key only, so changes made by others since
                     ' the read are overwritten.
@@ -241,8 +242,10 @@ Public Class DataAccess
                 End If
             Next
 
+            tr.Commit()
             Return True 'It did work
         Catch e As Exception
+            tr.Rollback()
             System.IO.File.AppendAllText("error.txt", e.Message + vbNewLine)
             ' Unlike the other helpers, this one logs and then rethrows instead of returning
             ' False.

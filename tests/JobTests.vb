@@ -114,6 +114,14 @@ Public Class JobTests
         ' A failure is logged and answered with False or "", not thrown.
         Assert.False(DataAccess.ExecuteNonQuery("DELETE FROM NO_SUCH_TABLE"))
         Assert.Equal("", DataAccess.ExecuteScalar("SELECT DRIVER_NAME FROM D_DRIVER WHERE 1=0"))
+        ' UpdateDataset saves all tables or none: an order whose detail fails is not kept.
+        Dim order As DataSet = DataAccess.ExecuteQuery("SELECT * FROM D_ORDER WHERE 1=0", "D_ORDER")
+        order.Merge(DataAccess.ExecuteQuery("SELECT * FROM D_ORDER_DETAIL WHERE 1=0", "D_ORDER_DETAIL"))
+        order.Tables("D_ORDER").Rows.Add(1)
+        order.Tables("D_ORDER_DETAIL").Rows.Add(1, 1)
+        order.Tables("D_ORDER_DETAIL").Rows.Add(1, 1)
+        Assert.ThrowsAny(Of Exception)(Function() DataAccess.UpdateDataset(order))
+        Assert.Equal("0", DataAccess.ExecuteScalar("SELECT COUNT(*) FROM D_ORDER"))
     End Sub
 
     <Fact>

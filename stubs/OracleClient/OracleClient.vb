@@ -20,6 +20,26 @@ Namespace System.Data.OracleClient
         Public Sub Close()
             Inner.Close()
         End Sub
+
+        Public Function BeginTransaction() As OracleTransaction
+            Return New OracleTransaction(Inner.BeginTransaction())
+        End Function
+    End Class
+
+    Public Class OracleTransaction
+        Friend ReadOnly Inner As MySqlTransaction
+
+        Friend Sub New(ByVal inner As MySqlTransaction)
+            Me.Inner = inner
+        End Sub
+
+        Public Sub Commit()
+            Inner.Commit()
+        End Sub
+
+        Public Sub Rollback()
+            Inner.Rollback()
+        End Sub
     End Class
 
     Public Class OracleCommand
@@ -27,6 +47,10 @@ Namespace System.Data.OracleClient
 
         Public Sub New(ByVal sql As String, ByVal conn As OracleConnection)
             Inner = New MySqlCommand(sql, conn.Inner)
+        End Sub
+
+        Public Sub New(ByVal sql As String, ByVal conn As OracleConnection, ByVal tr As OracleTransaction)
+            Inner = New MySqlCommand(sql, conn.Inner, tr.Inner)
         End Sub
 
         Public Function ExecuteScalar() As Object
