@@ -69,7 +69,13 @@ Module Module1
                 Dim whurl As String = dr.Item("FTP_URL").ToString
                 Dim _ftpClient As New FTP.FtpClient(whurl, usr, pwd)
                 Dim list As List(Of String)
-                list = _ftpClient.GetFileList()
+                ' A warehouse whose server can't be reached or listed is skipped; the others go on.
+                Try
+                    list = _ftpClient.GetFileList()
+                Catch ex As Exception
+                    File.AppendAllText("error.txt", ex.Message & vbCrLf)
+                    Continue For
+                End Try
                 For Each n As String In list
                     Dim d As String = DateTime.Now.ToString("yyyyMMdd")
                     Dim whname As String = dr.Item("WH_NAME").ToString
@@ -93,18 +99,19 @@ Module Module1
                     End If
 
 
-                    ' Each step swallows its own failure, so the remote delete runs even when the
-                    ' download or the import failed.
+                    ' A file whose download or import failed is not deleted remotely, so the next
+                    ' run fetches it again.
                     Try
                         _ftpClient.Download(n, cpath & "/" & n)
                     Catch ex As Exception
-
+                        File.AppendAllText("error.txt", ex.Message & vbCrLf)
+                        Continue For
                     End Try
 
                     Try
                         ReadFile(cpath & "/" & n, dr)
                     Catch ex As Exception
-
+                        Continue For
                     End Try
 
 
@@ -150,7 +157,10 @@ Module Module1
             GetNewDataSet()
             ' Unlike the form, this duplicate check spans all warehouses, so a CUST_SO_NO already
             ' imported for any warehouse is skipped.
-            If DataAccess.GetSingleVal("SELECT COUNT(*) FROM D_ORDER WHERE CUST_SO_NO='" & PONO.Replace("'", "''") & "'").ToString = "0" Then
+            ' "" means the check failed, not a duplicate: the caller then keeps the remote file.
+            Dim count As String = DataAccess.GetSingleVal("SELECT COUNT(*) FROM D_ORDER WHERE CUST_SO_NO='" & PONO.Replace("'", "''") & "'").ToString
+            If count = "" Then Throw New Exception("Duplicate check failed for CUST_SO_NO " & PONO)
+            If count = "0" Then
                 Dim drOrder As DataRow = dsOrder.Tables("D_ORDER").NewRow
                 drOrder("ORDER_ID") = DataAccess.GetPKID()
                 orderid = drOrder("ORDER_ID").ToString
@@ -158,10 +168,10 @@ Module Module1
                 drOrder("CREATE_DATE") = DateTime.Now
                 drOrder("WH_ID") = row("WH_ID")
                 drOrder("ACCOUNT_NAME") = row("ACCOUNT_NAME")
-                ' The fixed fields are set first, so a billhead element named like ORDER_ID or
-                ' WH_ID overwrites them.
+                ' The fixed fields are set first; a billhead element named like ORDER_ID or WH_ID
+                ' is skipped, so it can't replace the key or the warehouse.
                 For Each childnode As XmlNode In xmlDoc.SelectSingleNode("/bill/billhead").ChildNodes
-                    If dsOrder.Tables("D_ORDER").Columns.Contains(childnode.Name.ToUpper) Then
+                    If dsOrder.Tables("D_ORDER").Columns.Contains(childnode.Name.ToUpper) AndAlso childnode.Name.ToUpper <> "ORDER_ID" AndAlso childnode.Name.ToUpper <> "WH_ID" Then
                         drOrder(childnode.Name.ToUpper) = childnode.InnerText
                     End If
                 Next
@@ -185,14 +195,15 @@ Module Module1
 
                 '保存订单
                 If DataAccess.UpdateDataset(dsOrder) Then
-                    ' If the save fails, the rows are dropped by the next GetNewDataSet, and the
-                    ' file is still deleted remotely.
+                    ' A failed save throws: the error is logged below and passed on, so the caller
+                    ' keeps the remote file. The rows are dropped by the next GetNewDataSet.
                     dsOrder.AcceptChanges()
                 End If
             End If
 
         Catch ex As Exception
             File.AppendAllText("error.txt", ex.Message & vbCrLf)
+            Throw
         End Try
     End Sub
 End Module

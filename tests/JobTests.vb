@@ -50,7 +50,16 @@ Public Class JobTests
         WriteOrder(Path.Combine(root, "wh2/o2.xml"), "SO2", 1)
         WriteOrder(Path.Combine(root, "wh2/dup.xml"), "SO1", 1)
         WriteOrder(Path.Combine(root, "wh3/o3.xml"), "SO3", 1)
-        Save("D_WAREHOUSE", New Object() {1, "A", "accA", "ftp://127.0.0.1:2121/wh1/", "u", "p", 0},
+        ' A file that can't be imported, and one that can't be fetched though an older backup of
+        ' its name is there: both stay on the server.
+        IO.File.WriteAllText(Path.Combine(root, "wh2/bad.xml"), "<bill>")
+        Process.Start("ln", "-s missing """ & Path.Combine(root, "wh1/gone.xml") & """").WaitForExit()
+        Dim day As String = DateTime.Now.ToString("yyyyMMdd")
+        Directory.CreateDirectory(Path.Combine(Out, "Backup/A", day))
+        WriteOrder(Path.Combine(Out, "Backup/A", day, "gone.xml"), "SO0", 1)
+        ' Warehouse 0 refuses the login; the others are still loaded.
+        Save("D_WAREHOUSE", New Object() {0, "Z", "accZ", "ftp://127.0.0.1:2121/wh1/", "u", "wrong", 0},
+             New Object() {1, "A", "accA", "ftp://127.0.0.1:2121/wh1/", "u", "p", 0},
              New Object() {2, "", "accB", "ftp://127.0.0.1:2121/wh2/", "u", "p", DBNull.Value},
              New Object() {3, "C", "accC", "ftp://127.0.0.1:2121/wh3/", "u", "p", 1})
 
@@ -70,12 +79,11 @@ Public Class JobTests
             ftp.Kill()
         End Try
 
-        Dim day As String = DateTime.Now.ToString("yyyyMMdd")
         For Each backup As String In {"A/" & day & "/o1.xml", "EMPTY/" & day & "/o2.xml", "EMPTY/" & day & "/dup.xml"}
             Assert.True(IO.File.Exists(Path.Combine(Out, "Backup", backup)), backup)
         Next
-        Assert.Empty(Directory.GetFiles(Path.Combine(root, "wh1")))
-        Assert.Empty(Directory.GetFiles(Path.Combine(root, "wh2")))
+        Assert.Equal({"gone.xml"}, Directory.GetFiles(Path.Combine(root, "wh1")).Select(Function(f) Path.GetFileName(f)))
+        Assert.Equal({"bad.xml"}, Directory.GetFiles(Path.Combine(root, "wh2")).Select(Function(f) Path.GetFileName(f)))
         Assert.True(IO.File.Exists(Path.Combine(root, "wh3/o3.xml")))
 
         Dim orders As DataTable = Table("D_ORDER")
