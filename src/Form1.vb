@@ -59,7 +59,10 @@ Public Class Form1
             GetNewDataSet()
             ' Duplicates are checked per warehouse here, so the same CUST_SO_NO under another
             ' WH_ID is still imported.
-            If DataAccess.GetSingleVal("SELECT COUNT(*) FROM D_ORDER WHERE CUST_SO_NO='" & PONO.Replace("'", "''") & "' AND WH_ID = '" & Me.TextBox1.Text.Replace("'", "''") & "'").ToString = "0" Then
+            ' "" means the check failed, not a duplicate: it goes to error.txt.
+            Dim count As String = DataAccess.GetSingleVal("SELECT COUNT(*) FROM D_ORDER WHERE CUST_SO_NO='" & PONO.Replace("'", "''") & "' AND WH_ID = '" & Me.TextBox1.Text.Replace("'", "''") & "'").ToString
+            If count = "" Then Throw New Exception("Duplicate check failed for CUST_SO_NO " & PONO)
+            If count = "0" Then
                 Dim drOrder As DataRow = dsOrder.Tables("D_ORDER").NewRow
                 drOrder("ORDER_ID") = DataAccess.GetPKID()
                 orderid = drOrder("ORDER_ID").ToString
@@ -67,10 +70,11 @@ Public Class Form1
                 drOrder("CREATE_DATE") = DateTime.Now
                 drOrder("WH_ID") = Me.TextBox1.Text
                 drOrder("ACCOUNT_NAME") = Me.TextBox2.Text
-                ' The fixed fields are set first, so a billhead element named like ORDER_ID or
-                ' WH_ID overwrites them. Elements with no matching column are ignored.
+                ' The fixed fields are set first; a billhead element named like ORDER_ID or WH_ID
+                ' is skipped, so it can't replace the key or the warehouse. Elements with no
+                ' matching column are ignored.
                 For Each childnode As XmlNode In xmlDoc.SelectSingleNode("/bill/billhead").ChildNodes
-                    If dsOrder.Tables("D_ORDER").Columns.Contains(childnode.Name.ToUpper) Then
+                    If dsOrder.Tables("D_ORDER").Columns.Contains(childnode.Name.ToUpper) AndAlso childnode.Name.ToUpper <> "ORDER_ID" AndAlso childnode.Name.ToUpper <> "WH_ID" Then
                         drOrder(childnode.Name.ToUpper) = childnode.InnerText
                     End If
                 Next
