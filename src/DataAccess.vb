@@ -11,14 +11,12 @@ Public Class DataAccess
     ''' Read once, when the class is first used, from ora.txt in the current working directory. If
     ''' the file is missing, every member of this class fails with a type initialization error.
     ''' </summary>
-    Public Shared mainConn As String = System.IO.File.ReadAllText("ora.txt", System.Text.Encoding.UTF8).ToString()
+    Public Shared mainConn As String = System.IO.File.ReadAllText("ora.txt", System.Text.Encoding.UTF8)
 
   
 #Region "Oracle"
     Public Shared Function ExecuteScalar(ByVal sql As String) As String
-        Dim connStr As String = mainConn
-
-        Dim conn As OracleClient.OracleConnection = New OracleClient.OracleConnection(connStr)
+        Dim conn As OracleClient.OracleConnection = New OracleClient.OracleConnection(mainConn)
         Dim cmd As OracleClient.OracleCommand = New OracleClient.OracleCommand(sql, conn)
         Dim retVal As Object = Nothing
         Try
@@ -52,9 +50,7 @@ Public Class DataAccess
     End Function
 
     Public Shared Function ExecuteQuery(ByVal sql As String, ByVal tableName As String) As DataSet
-        Dim strConnection As String = mainConn
-
-        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(strConnection)
+        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(mainConn)
         Dim dataadapter As OracleClient.OracleDataAdapter = New OracleClient.OracleDataAdapter(sql, connection)
         Dim dataset As DataSet = New DataSet()
         Try
@@ -72,8 +68,7 @@ Public Class DataAccess
     End Function
 
     Public Shared Function ExecuteNonQuery(ByVal sql As String) As Boolean
-        Dim strConnection As String = mainConn
-        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(strConnection)
+        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(mainConn)
         Dim command As OracleClient.OracleCommand = New OracleClient.OracleCommand(sql, connection)
         Try
             connection.Open()
@@ -88,8 +83,7 @@ Public Class DataAccess
     End Function
 
     Public Shared Function ExecuteNonQuery(ByVal drs() As DataRow) As Boolean
-        Dim strConnection As String = mainConn
-        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(strConnection)
+        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(mainConn)
         Dim str_sqlString As String = String.Empty
         Try
             connection.Open()
@@ -114,8 +108,7 @@ Public Class DataAccess
     End Function
 
     Public Shared Function ExecuteNonQuery(ByVal dt As DataTable) As Boolean
-        Dim strConnection As String = mainConn
-        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(strConnection)
+        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(mainConn)
         Dim str_sqlString As String = String.Empty
         Try
             connection.Open()
@@ -124,7 +117,7 @@ Public Class DataAccess
 
             ' The command builder needs a primary key in this SELECT to generate UPDATE and DELETE
             ' statements.
-            str_sqlString = "SELECT * FROM " + Convert.ToString(dt.TableName) 'Select all from any table
+            str_sqlString = "SELECT * FROM " + dt.TableName 'Select all from any table
             Dim da As New OracleClient.OracleDataAdapter(str_sqlString, connection)
             cmdbldr.DataAdapter = da
             da.Update(dt)
@@ -139,8 +132,7 @@ Public Class DataAccess
     End Function
 
     Public Shared Function ExecuteNonQuery(ByVal ds As DataSet) As Boolean
-        Dim strConnection As String = mainConn
-        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(strConnection)
+        Dim connection As OracleClient.OracleConnection = New OracleClient.OracleConnection(mainConn)
         Dim str_sqlString As String = String.Empty
         Try
             connection.Open()
@@ -182,11 +174,11 @@ Public Class DataAccess
     End Function
 
     Public Shared Function UpdateDataset(ByVal ds As DataSet) As Boolean
-        Dim com As OracleClient.OracleConnection = New OracleClient.OracleConnection(mainConn)
+        Dim conn As OracleClient.OracleConnection = New OracleClient.OracleConnection(mainConn)
         ' The connection is opened outside the Try, so a connection failure propagates without
         ' being logged. All tables are saved in one transaction: a failure saves none of them.
-        com.Open()
-        Dim tr As OracleClient.OracleTransaction = com.BeginTransaction()
+        conn.Open()
+        Dim tr As OracleClient.OracleTransaction = conn.BeginTransaction()
 
         Try
             For Each dtbl As DataTable In ds.Tables
@@ -231,7 +223,7 @@ Public Class DataAccess
                     Dim da As OracleClient.OracleDataAdapter = New OracleClient.OracleDataAdapter()
                     Dim cb As OracleClient.OracleCommandBuilder = New OracleClient.OracleCommandBuilder()
 
-                    da.SelectCommand = New OracleClient.OracleCommand("SELECT * FROM " & dtbl.TableName, com, tr)
+                    da.SelectCommand = New OracleClient.OracleCommand("SELECT * FROM " & dtbl.TableName, conn, tr)
 
                     ' The WHERE clause matches on the key only, so changes made by others since
                     ' the read are overwritten.
@@ -251,7 +243,7 @@ Public Class DataAccess
             ' False.
             Throw e
         Finally
-            com.Close()
+            conn.Close()
         End Try
     End Function
 
