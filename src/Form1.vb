@@ -60,7 +60,7 @@ Public Class Form1
             ' Duplicates are checked per warehouse here, so the same CUST_SO_NO under another
             ' WH_ID is still imported.
             ' "" means the check failed, not a duplicate: it goes to error.txt.
-            Dim count As String = DataAccess.GetSingleVal("SELECT COUNT(*) FROM D_ORDER WHERE CUST_SO_NO='" & PONO.Replace("'", "''") & "' AND WH_ID = '" & Me.TextBox1.Text.Replace("'", "''") & "'").ToString
+            Dim count As String = DataAccess.GetSingleVal("SELECT COUNT(*) FROM D_ORDER WHERE CUST_SO_NO='" & PONO.Replace("'", "''") & "' AND WH_ID = '" & Me.TextBox1.Text.Replace("'", "''") & "'")
             If count = "" Then Throw New Exception("Duplicate check failed for CUST_SO_NO " & PONO)
             If count = "0" Then
                 Dim drOrder As DataRow = dsOrder.Tables("D_ORDER").NewRow

@@ -67,11 +67,11 @@ Module Module1
                 Dim pwd As String = dr.Item("FTP_PWD").ToString
                 Dim usr As String = dr.Item("FTP_USER").ToString
                 Dim whurl As String = dr.Item("FTP_URL").ToString
-                Dim _ftpClient As New FTP.FtpClient(whurl, usr, pwd)
+                Dim ftpClient As New FTP.FtpClient(whurl, usr, pwd)
                 Dim list As List(Of String)
                 ' A warehouse whose server can't be reached or listed is skipped; the others go on.
                 Try
-                    list = _ftpClient.GetFileList()
+                    list = ftpClient.GetFileList()
                 Catch ex As Exception
                     File.AppendAllText("error.txt", ex.Message & vbCrLf)
                     Continue For
@@ -102,7 +102,7 @@ Module Module1
                     ' A file whose download or import failed is not deleted remotely, so the next
                     ' run fetches it again.
                     Try
-                        _ftpClient.Download(n, cpath & "/" & n)
+                        ftpClient.Download(n, cpath & "/" & n)
                     Catch ex As Exception
                         File.AppendAllText("error.txt", ex.Message & vbCrLf)
                         Continue For
@@ -116,7 +116,7 @@ Module Module1
 
 
                     Try
-                        _ftpClient.DeleteFile(n)
+                        ftpClient.DeleteFile(n)
                     Catch ex As Exception
 
                     End Try
@@ -158,7 +158,7 @@ Module Module1
             ' Unlike the form, this duplicate check spans all warehouses, so a CUST_SO_NO already
             ' imported for any warehouse is skipped.
             ' "" means the check failed, not a duplicate: the caller then keeps the remote file.
-            Dim count As String = DataAccess.GetSingleVal("SELECT COUNT(*) FROM D_ORDER WHERE CUST_SO_NO='" & PONO.Replace("'", "''") & "'").ToString
+            Dim count As String = DataAccess.GetSingleVal("SELECT COUNT(*) FROM D_ORDER WHERE CUST_SO_NO='" & PONO.Replace("'", "''") & "'")
             If count = "" Then Throw New Exception("Duplicate check failed for CUST_SO_NO " & PONO)
             If count = "0" Then
                 Dim drOrder As DataRow = dsOrder.Tables("D_ORDER").NewRow
